@@ -482,6 +482,9 @@ Public Class Form1
 
     Private Sub NotifyIcon1_MouseDoubleClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
         WindowState = FormWindowState.Normal
+        ' Under Mono the window made anew for ShowInTaskbar = False reads as Normal while minimized,
+        ' so WindowState alone does not restore it; ShowInTaskbar = True makes it anew, restored.
+        ShowInTaskbar = True
     End Sub
 
 
