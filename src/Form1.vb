@@ -43,6 +43,7 @@ Public Class Form1
 
     Public _login As String = ""
     Public _api As String = ""
+    Public _adresApi As String = ""
 
     Sub New()
 
@@ -64,6 +65,7 @@ Public Class Form1
         MyApp_Par_Dodatkowe.AddNew("Id atrybutu Rozmiar", "BRAK")
         MyApp_Par_Dodatkowe.AddNew("Id atrybutu Lokalizacja", "BRAK")
         MyApp_Par_Dodatkowe.AddNew("Katalog wysłanych plików", "c:\JK_OPT2Zalando")
+        MyApp_Par_Dodatkowe.AddNew("Adres API", "https://merchants-connector-importer.zalandoapis.com/")
 
         'Opcje Formularza
         TSMI_AutoStart.Visible = True
@@ -128,6 +130,7 @@ Public Class Form1
 
         _login = Rejestr_Odczytaj("Login").ToString.Trim
         _api = Rejestr_Odczytaj("ApiKey").ToString.Trim
+        _adresApi = JK_LastChar(Rejestr_Odczytaj("Adres API").ToString.Trim, "/")
         ' These settings go through CInt, so a missing or non-numeric value throws and stops Load.
         _magazyn = CInt(Rejestr_Odczytaj("Wysyłaj stany z magazynu - ID magazynu").ToString)
         _cenadetal = CInt(Rejestr_Odczytaj("Wysyłaj jako cenę detaliczną cenę numer").ToString)
@@ -243,7 +246,7 @@ Public Class Form1
 
         SQL_WHERE = " (CDN.TwrCeny.TwC_TwCNumer = " & _cena & ") AND (TwrCeny_1.TwC_TwCNumer = " & _cenadetal & ") "
 
-        SQL_WHERE &= IIf(Not Zerowe, " and ( (SELECT Dostepne FROM dbo.JK_Dostepne_MagTwr(GETDATE(), 1, CDN.Towary.Twr_TwrId) AS JK_Dostepne_MagTwr_1)>0 )", "")
+        SQL_WHERE &= IIf(Not Zerowe, " and ( (SELECT Dostepne FROM dbo.JK_Dostepne_MagTwr(GETDATE(), " & _magazyn & ", CDN.Towary.Twr_TwrId) AS JK_Dostepne_MagTwr_1)>0 )", "")
 
         ' _FiltrSQL is inserted as SQL text. It must be a boolean expression over the joined
         ' tables, such as the default Twr_NieAktywny = 0.
@@ -674,7 +677,7 @@ Public Class Form1
 
         Dim _header_post_ As Object = Nothing
 
-        Dim request As HttpWebRequest = WebRequest.Create("https://merchants-connector-importer.zalandoapis.com/" & _login & "/validate")
+        Dim request As HttpWebRequest = WebRequest.Create(_adresApi & _login & "/validate")
         request.Headers.Add("x-api-key", _api)
         request.Method = "PUT"
         request.ContentType = "text/csv"
@@ -727,7 +730,7 @@ Public Class Form1
         Dim _header_post_ As Object = Nothing
 
 
-        Dim request As HttpWebRequest = WebRequest.Create("https://merchants-connector-importer.zalandoapis.com/" & _login & "/" & _FileName & "")
+        Dim request As HttpWebRequest = WebRequest.Create(_adresApi & _login & "/" & _FileName & "")
         request.Headers.Add("x-api-key", _api)
         request.Headers.Add("cache-control", "no-cache")
         request.Method = "PUT"
