@@ -6,7 +6,7 @@ Public Module JK_Module1
 
     Public _Wspolpraca_Z_Optima As Boolean
     Public _Sprawdzac_Wersje As Boolean
-    Public _Polaczenie As NpgsqlConnection
+    Friend _Polaczenie As NpgsqlConnection
 
     ''' <summary>
     ''' The library's own parameters: the database connection and the settings of the timed export.
