@@ -252,10 +252,10 @@ Public Class Form1
         ' tables, such as the default Twr_NieAktywny = 0.
         SQL_WHERE &= IIf(_FiltrSQL.Trim <> "", " and ( " & _FiltrSQL & " ) ", "")
 
-        ' Only rows with 0 < Ilosc < 10000 reach the feed. For example, 9999 is sent, while 0 and
-        ' 10000 are not.
+        ' Only rows with Ilosc < 10000 reach the feed, and only with 0 < Ilosc unless Zerowe. For
+        ' example, 9999 is sent, while 10000 is not.
         Dim ds As DataTable = Tabela_WykonajPolecenie_ExecuteReader("select * from ( select " & SQL_POLA & " from " & SQL_Z_CZESC & " where " & SQL_WHERE & " ) as xx  " &
-                                                                    " where ( ilosc < 10000 and ilosc > 0 ) ")
+                                                                    " where ( ilosc < 10000 " & IIf(Zerowe, "", "and ilosc > 0 ") & ") ")
 
         If Not IsNothing(ds) Then
 
@@ -263,7 +263,8 @@ Public Class Form1
 
 
                 ' Field order must match the header line added after the loop. Fields are
-                ' separated by ';' and text fields are enclosed in double quotes.
+                ' separated by ';' and text fields are enclosed in double quotes, with their own double
+                ' quotes doubled.
                 Wynik &= _numerSklepu & ";" &
                     row("Twr_Ean") & ";" &
                     row("Cena").ToString.Replace(",", ".") & ";" &
@@ -272,14 +273,14 @@ Public Class Form1
 
                 Wynik &=
                     CInt(IIf(row("Ilosc") < 0, 0, row("Ilosc"))) & ";""" &
-                    row("Twr_NumerKat") & """;""" &
-                    row("Twr_Nazwa") & """;"
+                    row("Twr_NumerKat").ToString.Replace("""", """""") & """;""" &
+                    row("Twr_Nazwa").ToString.Replace("""", """""") & """;"
 
                 Wynik &=
-                    """" & row("Twr_Kod") & """;""" &
-                    row("Atr_Kolor") & """;""" &
-                    row("Atr_Rozmiar") & """;""" &
-                    row("Atr_Lokalizacja") & """" & vbCrLf
+                    """" & row("Twr_Kod").ToString.Replace("""", """""") & """;""" &
+                    row("Atr_Kolor").ToString.Replace("""", """""") & """;""" &
+                    row("Atr_Rozmiar").ToString.Replace("""", """""") & """;""" &
+                    row("Atr_Lokalizacja").ToString.Replace("""", """""") & """" & vbCrLf
 
             Next
 
@@ -532,7 +533,7 @@ Public Class Form1
         sql &= " and  rtrim(ltrim(Twr_Nazwa)) <> ''  " & vbCrLf
         sql &= " and  Twr_WagaKG <> 0  " & vbCrLf
         sql &= " and  isnull((SELECT top(1) Twes_Udostepnij FROM CDN.TwrESklep WHERE (Twes_TwrId = Twr_TwrId)),0) = 1 " & vbCrLf
-        sql &= " and exists(SELECT     TwG_GIDNumer FROM         CDN.TwrGrupy WHERE     (TwG_GrONumer >= @GrupaID) AND (TwG_GIDTyp = 16) AND (TwG_GrOTyp = - 16) AND (TwG_GIDNumer = Twr_TwrId)) " & vbCrLf
+        sql &= " and exists(SELECT     TwG_GIDNumer FROM         CDN.TwrGrupy WHERE     (TwG_GrONumer = @GrupaID OR TwG_GrONumer IN (SELECT GIDNumer FROM dbo.JK_TwrGrupyView WHERE Sciezka like (SELECT Sciezka FROM dbo.JK_TwrGrupyView WHERE GIDNumer = @GrupaID) + ' \%')) AND (TwG_GIDTyp = 16) AND (TwG_GrOTyp = - 16) AND (TwG_GIDNumer = Twr_TwrId)) " & vbCrLf
         sql &= " GROUP BY Twr_NumerKat, Twr_Nazwa, CDN.Towary.Twr_TwrId, CDN.Towary.Twr_Kod, CDN.Magazyny.Mag_Symbol, CDN.Magazyny.Mag_MagId, CDN.Towary.Twr_EAN, CDN.Towary.Twr_Stawka, Twr_Opis " & vbCrLf
         sql &= " , Twr_JMWysCm , Twr_JMSzerCm , Twr_JMDlugCm , Twr_WagaKG , Twr_JM , Twr_PrdID " & vbCrLf
         ' Warehouse symbols are compared with spaces trimmed on both sides.

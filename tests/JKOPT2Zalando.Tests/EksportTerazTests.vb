@@ -23,6 +23,7 @@ Public Class EksportTerazTests
         Rejestr_Zapisz("Filtr SQL towarów", "Twr_NieAktywny = 0")
         Rejestr_Zapisz("Id atrybutu Kolor", "3")
         Rejestr_Zapisz("Id atrybutu Rozmiar", "BRAK")
+        Rejestr_Zapisz("Wysyłaj towary z ilością zero <Tak/Nie>", "Nie")
     End Sub
 
     Private Function Eksportuj() As String
@@ -72,6 +73,9 @@ Public Class EksportTerazTests
                       "100;5900000000003;12.50;15.00;9999;""NK3"";""Towar 3"";""T3"";"""";"""";"""""}, Linie.Skip(1).OrderBy(Function(Linia) Linia))
         Rejestr_Zapisz("Wysyłaj stany z magazynu - ID magazynu", "2")
         Assert.Contains(";5;""NK6"";", Assert.Single(Plik().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Skip(1)))
+        Rejestr_Zapisz("Wysyłaj towary z ilością zero <Tak/Nie>", "Tak")
+        Sql("UPDATE cdn.towary SET twr_nazwa = 'Buty ""Max""' WHERE twr_twrid = 2")
+        Assert.Contains(";0;""NK2"";""Buty """"Max"""""";", Plik())
     End Sub
 
     <Fact>
