@@ -155,6 +155,7 @@ Public Class Form1
         Me.Enabled = False
 
         LOG_Zapisz_do_LOGu("Rozpoczynam przygotowanie danych...")
+        Try
 
         Dim Content As String = ""
 
@@ -197,6 +198,9 @@ Public Class Form1
                 LOG_Zapisz_do_LOGu("Wynik wysyłki danych: " & tekst)
             End If
         End If
+        Catch ex As Exception
+            LOG_Zapisz_do_LOGu("Błąd! " & ex.Message)
+        End Try
 
         LOG_Zapisz_do_LOGu("Koniec eksportu.")
         TSL_Status.Text = "Koniec eksportu."
@@ -316,6 +320,7 @@ Public Class Form1
         DirectoryPath_LOG = JK_LastChar(Rejestr_Odczytaj("Katalog LOG na dysku").ToString.Trim, "\") & "LOG_" & Format(Now, "yyyyMMdd_HHmmss") & ".txt"
         Dim myWriter_Log As TextWriter
         myWriter_Log = New StreamWriter(DirectoryPath_LOG.ToString, True)
+        Try
 
         Me.Refresh()
 
@@ -423,6 +428,9 @@ Public Class Form1
             myWriter_Log.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Zakończono eksport danych.Brak danych do eksportu.")
             myWriter_Log.Flush()
         End If
+        Catch ex As Exception
+            myWriter_Log.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Eksport z błędami! " & ex.Message)
+        End Try
 
         myWriter_Log.Flush()
         myWriter_Log.Close()
@@ -670,7 +678,7 @@ Public Class Form1
 
     ''' <summary>
     ''' Sends the CSV to the validate endpoint for _login. Returns the reply body, or "#CBłąd " plus
-    ''' the message when the response fails.
+    ''' the message when the request fails.
     ''' </summary>
     Public Function __header_post_Validate(_dane As String)
         TSL_Status.Text = "Wysyłanie danych do weryfikacji..."
@@ -692,14 +700,13 @@ Public Class Form1
         TSL_Status.Text = "Wysyłanie danych (logowanie do serwera)..."
         My.Application.DoEvents()
 
-        ' Errors while connecting or writing the body are not caught here and reach the caller.
-        ' Only the response phase turns a failure into "#CBłąd" text.
+        ' Errors while connecting, writing the body or reading the response turn into "#CBłąd" text.
+        Try
         Using stream As System.IO.Stream = request.GetRequestStream()
             stream.Write(postData, 0, postData.Length)
             stream.Close()
         End Using
 
-        Try
             Dim myHttpWebResponse As HttpWebResponse
             TSL_Status.Text = "Wysyłanie danych (pobieranie odpowiedzi serwera)..."
             My.Application.DoEvents()
@@ -709,6 +716,7 @@ Public Class Form1
             myHttpWebResponse = request.GetResponse()
             Dim responseStream As StreamReader = New StreamReader(myHttpWebResponse.GetResponseStream())
             _header_post_ = responseStream.ReadToEnd()
+            myHttpWebResponse.Close()
             oo()
         Catch ex As Exception
             _header_post_ = "#CBłąd " & ex.Message
@@ -744,12 +752,12 @@ Public Class Form1
         TSL_Status.Text = "Wysyłanie danych (logowanie do serwera)..."
         My.Application.DoEvents()
 
+        Try
         Using stream As System.IO.Stream = request.GetRequestStream()
             stream.Write(postData, 0, postData.Length)
             stream.Close()
         End Using
 
-        Try
             Dim myHttpWebResponse As HttpWebResponse
             TSL_Status.Text = "Wysyłanie danych (pobieranie odpowiedzi serwera)..."
             My.Application.DoEvents()
@@ -759,6 +767,7 @@ Public Class Form1
             ' StatusCode is concatenated as its numeric value, for example "OK {200} " followed by
             ' the body.
             _header_post_ = myHttpWebResponse.StatusDescription & " {" & myHttpWebResponse.StatusCode & "} " & responseStream.ReadToEnd()
+            myHttpWebResponse.Close()
             oo()
         Catch ex As Exception
             _header_post_ = "#CBłąd " & ex.Message

@@ -70,6 +70,14 @@ Public Class EksportFtpTests
     End Sub
 
     <Fact>
+    Sub Blad_eksportu_nie_zatrzymuje_licznika()
+        Rejestr_Zapisz("Katalog na dysku", Path.Combine(Katalog, "brak"))
+        Assert.Contains("Eksport z błędami!", Tyknij(0))
+        Assert.True(Okno.Timer1.Enabled)
+        Assert.Equal(2, Okno.__czas)
+    End Sub
+
+    <Fact>
     Sub Licznik_odlicza_minuty_do_eksportu()
         Tyknij(5)
         Assert.Equal("Kojejny eksport za 5 min.", Okno.Label_kolejne.Text)

@@ -90,4 +90,13 @@ Public Class EksportTerazTests
         Assert.Equal(Przed, Directory.GetFiles(Wyslane).Length)
     End Sub
 
+    <Fact>
+    Sub Niedostepny_serwer_lub_brak_katalogu_nie_blokuja_okna()
+        Towar(1, 5)
+        Rejestr_Zapisz("Adres API", "http://127.0.0.1:8091")
+        Assert.Contains("Wynik testu danych: #CBłąd", Eksportuj())
+        Rejestr_Zapisz("Katalog wysłanych plików", Path.Combine(Katalog, "brak"))
+        Assert.Contains("Błąd! ", Eksportuj())
+    End Sub
+
 End Class
