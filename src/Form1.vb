@@ -42,7 +42,7 @@ Public Class Form1
     Dim Zerowe As Boolean = False
 
     Public _login As String = ""
-    Public _api As String = ""
+    Public _apiKey As String = ""
     Public _adresApi As String = ""
 
     Sub New()
@@ -102,7 +102,7 @@ Public Class Form1
         Label_kolejne.Visible = True
     End Sub
 
-    Private Sub Form_Export_OPT1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
 
         'Ustaw Supper Status Lewy i Prawy 
@@ -129,7 +129,7 @@ Public Class Form1
         CheckBox_Automat.Checked = IIf(Rejestr_Odczytaj("Automat") = "1", True, False)
 
         _login = Rejestr_Odczytaj("Login").ToString.Trim
-        _api = Rejestr_Odczytaj("ApiKey").ToString.Trim
+        _apiKey = Rejestr_Odczytaj("ApiKey").ToString.Trim
         _adresApi = JK_LastChar(Rejestr_Odczytaj("Adres API").ToString.Trim, "/")
         ' These settings go through CInt, so a missing or non-numeric value throws and stops Load.
         _magazyn = CInt(Rejestr_Odczytaj("Wysyłaj stany z magazynu - ID magazynu").ToString)
@@ -687,7 +687,7 @@ Public Class Form1
         Dim _header_post_ As Object = Nothing
 
         Dim request As HttpWebRequest = WebRequest.Create(_adresApi & _login & "/validate")
-        request.Headers.Add("x-api-key", _api)
+        request.Headers.Add("x-api-key", _apiKey)
         request.Method = "PUT"
         request.ContentType = "text/csv"
         ' With write buffering off, ContentLength must be set before GetRequestStream, as below.
@@ -726,7 +726,7 @@ Public Class Form1
 
     End Function
 
-    Private Function AcceptAllCertifications(ByVal sender As System.Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
+    Private Function AcceptValidCertificates(ByVal sender As System.Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
         Return sslPolicyErrors = SslPolicyErrors.None
     End Function
     ''' <summary>
@@ -740,7 +740,7 @@ Public Class Form1
 
 
         Dim request As HttpWebRequest = WebRequest.Create(_adresApi & _login & "/" & _FileName & "")
-        request.Headers.Add("x-api-key", _api)
+        request.Headers.Add("x-api-key", _apiKey)
         request.Headers.Add("cache-control", "no-cache")
         request.Method = "PUT"
         request.ContentType = "text/csv"
