@@ -126,7 +126,7 @@ Public Class Form1
         Label_kolejne.Text = "Kojejny eksport za " & __czas & " min."
 
         ' Only "1" turns automatic export on.
-        CheckBox_Automat.Checked = IIf(Rejestr_Odczytaj("Automat") = "1", True, False)
+        CheckBox_Automat.Checked = Rejestr_Odczytaj("Automat") = "1"
 
         _login = Rejestr_Odczytaj("Login").ToString.Trim
         _apiKey = Rejestr_Odczytaj("ApiKey").ToString.Trim
@@ -157,9 +157,7 @@ Public Class Form1
         LOG_Zapisz_do_LOGu("Rozpoczynam przygotowanie danych...")
         Try
 
-        Dim Content As String = ""
-
-        Content = Przygotuj_Dane()
+        Dim Content As String = Przygotuj_Dane()
 
         If Not Content.Trim = "" Then
             Content = JK_Konwertuj_Tekst_WIN_UTF8(Content)
@@ -167,7 +165,7 @@ Public Class Form1
             Dim myWriter As TextWriter
             ' The local copy is written before validation, so every attempt leaves a file whether
             ' or not it is uploaded.
-            myWriter = New StreamWriter((JK_LastChar(_folder, "\") & Format(Now, "yyyy_MM_dd_HH_mm_ss ") & ".csv").ToString, True)
+            myWriter = New StreamWriter(JK_LastChar(_folder, "\") & Format(Now, "yyyy_MM_dd_HH_mm_ss ") & ".csv", True)
             myWriter.Write(Content)
             myWriter.Flush()
             myWriter.Close()
@@ -216,8 +214,6 @@ Public Class Form1
     ''' </summary>
     Private Function Przygotuj_Dane() As String
         Dim Wynik As String = ""
-
-        Dim Zwrotka As String = ""
 
 
         Dim SQL_POLA As String
@@ -295,9 +291,7 @@ Public Class Form1
             End If
         End If
 
-        Zwrotka = Wynik
-
-        Return Zwrotka
+        Return Wynik
 
     End Function
 
@@ -319,7 +313,7 @@ Public Class Form1
         ' Each run writes a new log file, named with a timestamp to the second.
         DirectoryPath_LOG = JK_LastChar(Rejestr_Odczytaj("Katalog LOG na dysku").ToString.Trim, "\") & "LOG_" & Format(Now, "yyyyMMdd_HHmmss") & ".txt"
         Dim myWriter_Log As TextWriter
-        myWriter_Log = New StreamWriter(DirectoryPath_LOG.ToString, True)
+        myWriter_Log = New StreamWriter(DirectoryPath_LOG, True)
         Try
 
         Me.Refresh()
@@ -349,7 +343,7 @@ Public Class Form1
         _FTP_haslo = Rejestr_Odczytaj("Hasło FTP").ToString.Trim
         ' Passive mode is used unless the setting reads "Tak" in any case. An empty or other value
         ' also means passive.
-        _FTP_pasive = IIf(Rejestr_Odczytaj("FTP active <Tak/Nie>").ToString.Trim.ToUpper = "TAK", False, True)
+        _FTP_pasive = Rejestr_Odczytaj("FTP active <Tak/Nie>").ToString.Trim.ToUpper <> "TAK"
         DirectoryPath_Processed = JK_LastChar(Rejestr_Odczytaj("Katalog wysłanych na dysku").ToString.Trim, "\")
 
         myWriter_Log.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Generowanie pliku XML...")
@@ -694,7 +688,7 @@ Public Class Form1
         ' Otherwise the request cannot be sent.
         request.AllowWriteStreamBuffering = False
 
-        Dim postData As Byte() = System.Text.Encoding.UTF8.GetBytes(_dane.ToString)
+        Dim postData As Byte() = System.Text.Encoding.UTF8.GetBytes(_dane)
         request.ContentLength = postData.Length
 
         TSL_Status.Text = "Wysyłanie danych (logowanie do serwera)..."
@@ -739,14 +733,14 @@ Public Class Form1
         Dim _header_post_ As Object = Nothing
 
 
-        Dim request As HttpWebRequest = WebRequest.Create(_adresApi & _login & "/" & _FileName & "")
+        Dim request As HttpWebRequest = WebRequest.Create(_adresApi & _login & "/" & _FileName)
         request.Headers.Add("x-api-key", _apiKey)
         request.Headers.Add("cache-control", "no-cache")
         request.Method = "PUT"
         request.ContentType = "text/csv"
         request.AllowWriteStreamBuffering = False
 
-        Dim postData As Byte() = System.Text.Encoding.UTF8.GetBytes(_dane.ToString)
+        Dim postData As Byte() = System.Text.Encoding.UTF8.GetBytes(_dane)
         request.ContentLength = postData.Length
 
         TSL_Status.Text = "Wysyłanie danych (logowanie do serwera)..."
