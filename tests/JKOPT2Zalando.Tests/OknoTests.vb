@@ -4,7 +4,7 @@ Imports JK_Bibliotekax_4.JK_Rejestry
 Imports JK_OPT2Zalando
 
 ''' <summary>
-''' The window's own jobs: settings, interval, automatic export, tray and autostart.
+''' What the window does itself: settings, interval, automatic export, tray and autostart.
 ''' </summary>
 Public Class OknoTests
 
