@@ -304,7 +304,6 @@ Public Class Form1
 
         Dim _FTP_pasive As Boolean
         Dim _FTP_adres As String
-        Dim _FTP_katalog_z_plikami As String
         Dim _FTP_login As String
         Dim _FTP_haslo As String
         Dim DirectoryPath As String
